@@ -33,7 +33,7 @@ Module BootloaderDevice
                 synchro = If(b = 170, synchro + 1, 0)
             Loop
             Dim naglowek = New Byte() {b}.Concat(Bajty(3)).ToArray()
-            ' Length 7: code and CRC; length 0: code, 258 bytes and CRC.
+            ' Length 7: code and CRC; any other (0): code, 258 bytes and CRC.
             Dim ramka = naglowek.Concat(Bajty(If(naglowek(3) = 7, 3, 261))).ToArray()
             Dim dobra = BitConverter.ToInt16(ramka, ramka.Length - 2) = Suma(ramka.Take(ramka.Length - 2))
             Dim kod = ramka(4)
