@@ -51,9 +51,7 @@ Public Class BootloaderFrameClient
 
         If zadanie = 230 Then
 
-            Dim n As Integer = 0
-
-            For n = 0 To 512
+            For n As Integer = 0 To 512
 
                 bufor_debranej_strony_SD(n) = ByteBuffer(poczatek_ramki + 4 + n)
 
@@ -108,7 +106,6 @@ Public Class BootloaderFrameClient
 
         Dim in_size As Integer
         Dim str1() As Byte
-        Dim os1 As Byte
         Dim os2 As Int16
         Dim ilosc_startow As Integer = 0
         Dim skocz As Boolean
@@ -244,26 +241,14 @@ Public Class BootloaderFrameClient
                 ' last two bytes, which hold the received checksum.
                 For i = licznik To koniec_ramki - 1 - 2
 
-                    os1 = ByteBuffer(i)
-
-                    suma = crc_xmodem_update(suma, os1)
+                    suma = crc_xmodem_update(suma, ByteBuffer(i))
 
 
                 Next
 
 
-                Dim str2(1) As Byte
-
-                str2(0) = 0
-
-                str2(1) = 0
-
-                str2(0) = ByteBuffer(koniec_ramki - 2)
-
-                str2(1) = ByteBuffer(koniec_ramki - 1)
-
                 ' The checksum arrives low byte first, so bytes 0x34, 0x12 give 0x1234.
-                os2 = BitConverter.ToInt16(str2, 0)
+                os2 = BitConverter.ToInt16(ByteBuffer, koniec_ramki - 2)
 
 
                 If os2 = suma Then
@@ -381,8 +366,7 @@ Public Class BootloaderFrameClient
 
     End Sub
     Private Sub wyslij_16(val As Double)
-        Dim w As Int16 = 0
-        w = Math.Round(val)
+        Dim w As Int16 = Math.Round(val)
         Dim a As Byte()
         a = BitConverter.GetBytes(w)
         rs_port_new.Write(a, 0, 2)
