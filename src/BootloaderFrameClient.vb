@@ -105,8 +105,8 @@ Public Class BootloaderFrameClient
     Public Function odbierz_ramke() As Boolean
 
         Dim in_size As Integer
-        Dim str1() As Byte
-        Dim os2 As Int16
+        Dim odebrane() As Byte
+        Dim odebrana_suma As Int16
         Dim ilosc_startow As Integer = 0
         Dim skocz As Boolean
 
@@ -144,11 +144,11 @@ Public Class BootloaderFrameClient
 
         End Try
 
-        ReDim str1(in_size)
+        ReDim odebrane(in_size)
 
         Try
 
-            rs_port_new.Read(str1, 0, in_size)
+            rs_port_new.Read(odebrane, 0, in_size)
 
         Catch ex As Exception
 
@@ -158,7 +158,7 @@ Public Class BootloaderFrameClient
 
         For i = 0 To Math.Min(in_size, ByteBuffer.Length - 1)
 
-            ByteBuffer(i) = str1(i)
+            ByteBuffer(i) = odebrane(i)
 
         Next
 
@@ -248,10 +248,10 @@ Public Class BootloaderFrameClient
 
 
                 ' The checksum arrives low byte first, so bytes 0x34, 0x12 give 0x1234.
-                os2 = BitConverter.ToInt16(ByteBuffer, koniec_ramki - 2)
+                odebrana_suma = BitConverter.ToInt16(ByteBuffer, koniec_ramki - 2)
 
 
-                If os2 = suma Then
+                If odebrana_suma = suma Then
 
 
                     wykonaj_obsluge_odebranego_zadania(zadanie, poczatek_ramki)
@@ -282,12 +282,12 @@ Public Class BootloaderFrameClient
         ' are written directly and are left out.
         suma = crc_xmodem_update(suma, bajt)
 
-        Dim str1(2) As Byte
-        str1(0) = bajt
+        Dim bufor(2) As Byte
+        bufor(0) = bajt
 
         Try
 
-            rs_port_new.Write(str1, 0, 1)
+            rs_port_new.Write(bufor, 0, 1)
 
         Catch ex As Exception
 
@@ -299,7 +299,7 @@ Public Class BootloaderFrameClient
     Private Sub wyslij_synchro()
 
         Dim i As Integer
-        Dim str1(2) As Byte
+        Dim bufor(2) As Byte
 
         ' Clear the receive buffer before a new request, so an old reply cannot be parsed again.
         For i = 0 To 1000
@@ -308,14 +308,14 @@ Public Class BootloaderFrameClient
 
         Next
 
-        str1(0) = 170
+        bufor(0) = 170
 
         For i = 1 To 8
 
 
             Try
 
-                rs_port_new.Write(str1, 0, 1)
+                rs_port_new.Write(bufor, 0, 1)
 
 
             Catch ex As Exception
